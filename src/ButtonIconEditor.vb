@@ -1,0 +1,39 @@
+Imports System.Windows.Forms
+Imports System.Windows.Forms.Design
+Imports System.Drawing.Design
+Imports System.ComponentModel
+
+''' <summary>
+''' Shows the image-list icon for an integer ImageIndex in the property grid. Editing style and
+''' painting are delegated to the stock Image editor.
+''' </summary>
+Friend Class ButtonIconEditor
+    Inherits UITypeEditor
+    ' Replaces the .NET Toolbar's ImageIndex editor
+    Dim imageEditor As UITypeEditor
+    Dim il As ImageList
+    Public Sub New()
+        imageEditor = TypeDescriptor.GetEditor(GetType(Image), GetType(UITypeEditor))
+    End Sub
+    Public Overrides Function GetPaintValueSupported(ByVal context As ITypeDescriptorContext) As Boolean
+        Return imageEditor.GetPaintValueSupported(context)
+    End Function
+    Public Overrides Sub PaintValue(ByVal e As PaintValueEventArgs)
+        If il Is Nothing Then Return
+        If il.Images.Count = 0 Then Return
+        If Not imageEditor Is Nothing And TypeOf e.Value Is Integer Then
+            Dim Index As Integer = CType(e.Value, Integer)
+            ' Indexes outside 0..Count-1, such as -1, paint nothing.
+            If Index >= 0 And Index <= il.Images.Count - 1 Then
+                imageEditor.PaintValue(New PaintValueEventArgs(e.Context, il.Images(Index), e.Graphics, e.Bounds))
+            End If
+        End If
+    End Sub
+    Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
+        ' The image list is captured only here, so PaintValue draws nothing until the grid has
+        ' asked for the edit style. The cast throws if the instance is not a
+        ' DotNetToolbarButtonItem.
+        il = CType(context.Instance, DotNetToolbarButtonItem).ImageList
+        Return imageEditor.GetEditStyle(context)
+    End Function
+End Class
