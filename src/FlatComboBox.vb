@@ -423,7 +423,7 @@ Public Class FlatComboBox
             ' Text the user typed is kept. Only the hint itself is cleared.
             If Text = InitialText Then
                 Text = String.Empty
-                Win32.SetWindowText(_textBoxWindow.Handle, String.Empty)
+                If Not _textBoxWindow Is Nothing Then Win32.SetWindowText(_textBoxWindow.Handle, String.Empty)
             End If
             ForeColor = SystemColors.ControlText
         End If

@@ -177,7 +177,7 @@ Friend Class Tooltips
             Params.ClassName = "tooltips_class32"
             Params.Style = 1
             Params.ExStyle = 0
-            Params.Caption = Nothing
+            Params.Caption = String.Empty
             Return Params
         End Get
     End Property
