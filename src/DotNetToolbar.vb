@@ -760,7 +760,7 @@ CalculateAgain:
                 If highlightedButton IsNot Nothing Then
                     If TypeOf highlightedButton Is DotNetToolbarButtonItem Then
                         If DirectCast(highlightedButton, DotNetToolbarButtonItem).DropDown Then
-                            r1 = highlightedButton.Bounds
+                            r1 = highlightedButton.OuterBounds
                             If e.X > r1.Right - 11 Then
                                 Return
                             End If
