@@ -1,0 +1,53 @@
+''' <summary>
+''' A subclass as a program would write one, using the hook the combo offers.
+''' </summary>
+Public Class TestComboBox
+    Inherits FlatComboBox
+
+    Public TextUpdates As Integer
+
+    Protected Overrides Sub OnTextUpdated(ByVal e As EventArgs)
+        TextUpdates += 1
+    End Sub
+
+    Public Sub Send(ByRef m As Message)
+        WndProc(m)
+    End Sub
+End Class
+
+Public Class FlatComboBoxTests
+
+    <Fact>
+    Public Sub InitialTextShowsAsAGreyHintWhileEmptyAndUnfocused()
+        Dim combo As New TestComboBox()
+        combo.InitialText = "Choose a font"
+        combo.Items.AddRange(New Object() {"Tahoma", "Verdana"})
+        Dim other As New TextBox()
+        Using form As New Form()
+            form.Controls.Add(other)
+            form.Controls.Add(combo)
+            form.Show()
+            other.Focus()
+            Application.DoEvents()
+            Assert.Equal("Choose a font", combo.Text)
+            Assert.Equal(SystemColors.ControlDark, combo.ForeColor)
+
+            combo.Focus()
+            Application.DoEvents()
+            Assert.Equal("", combo.Text)
+            Assert.Equal(SystemColors.ControlText, combo.ForeColor)
+
+            combo.Text = "Verdana"
+            other.Focus()
+            Application.DoEvents()
+            Assert.Equal("Verdana", combo.Text)
+            combo.Text = ""
+            Assert.Equal("Choose a font", combo.Text)
+
+            ' The reflected edit-update command reaches the subclass's hook.
+            combo.Send(Message.Create(combo.Handle, 8465, New IntPtr(6 << 16), IntPtr.Zero))
+            Assert.Equal(1, combo.TextUpdates)
+        End Using
+    End Sub
+
+End Class
