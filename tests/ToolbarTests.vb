@@ -182,6 +182,10 @@ Public Class ToolbarTests
         End Using
     End Sub
 
+    Private Shared Sub Raise(ByVal control As Control, ByVal handler As String, ByVal e As EventArgs)
+        GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, New Object() {e})
+    End Sub
+
     <Fact>
     Public Sub HostedControlsArePlacedAndRaiseTheirEventsThroughTheItem()
         Dim toolbar As New TestToolbar()
@@ -198,6 +202,20 @@ Public Class ToolbarTests
         Using form As Form = Show(toolbar)
             Assert.Same(toolbar, text.ContainedControl.Parent)
             Assert.Equal(text.ButtonBounds.Location + New Size(3, 3), text.ContainedControl.Location)
+
+            ' Key and mouse events of the text box come back from the item.
+            AddHandler text.KeyDown, Sub(s, e) changed.Add("KeyDown " & e.KeyCode.ToString())
+            AddHandler text.KeyPress, Sub(s, e) changed.Add("KeyPress " & e.KeyChar)
+            AddHandler text.KeyUp, Sub(s, e) changed.Add("KeyUp " & e.KeyCode.ToString())
+            AddHandler text.MouseDown, Sub(s, e) changed.Add("MouseDown")
+            AddHandler text.Click, Sub(s, e) changed.Add("Click")
+            Raise(text.ContainedControl, "OnKeyDown", New KeyEventArgs(Keys.K))
+            Raise(text.ContainedControl, "OnKeyPress", New KeyPressEventArgs("k"c))
+            Raise(text.ContainedControl, "OnKeyUp", New KeyEventArgs(Keys.K))
+            Raise(text.ContainedControl, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+            Raise(text.ContainedControl, "OnClick", EventArgs.Empty)
+            Assert.Equal(New Object() {"KeyDown K", "KeyPress k", "KeyUp K", "MouseDown", "Click"}, changed.ToArray())
+            changed.Clear()
 
             text.Text = "typed"
             CType(combo.ContainedControl, ComboBox).SelectedIndex = 1
