@@ -37,8 +37,10 @@ Public Class DotNetColourManager
 #End Region
 
     Public Sub New()
-        _background = New SolidBrush(Blend(SystemColors.Control, SystemColors.Window, 75))
-        _menuMargin = New SolidBrush(Blend(SystemColors.Control, SystemColors.Window, 75))
+        ' The toolbar and the menu margin share one light colour.
+        Dim light As Color = Blend(SystemColors.Control, SystemColors.Window, 75)
+        _background = New SolidBrush(light)
+        _menuMargin = New SolidBrush(light)
         _menuBackground = New SolidBrush(Blend(SystemColors.Window, SystemColors.Control, 85))
         _separator = New Pen(Blend(SystemColors.ControlDark, SystemColors.Control, 50))
 
