@@ -479,12 +479,12 @@ Public Class DotNetMenuProvider
                             Dim g2 As Graphics = Graphics.FromImage(b)
                             Dim rect As New Rectangle(0, 0, sz, sz2.Height)
 
-                            ControlPaint.DrawMenuGlyph(g2, rect, MenuGlyph.Bullet)
+                            ControlPaint.DrawMenuGlyph(g2, rect, MenuGlyph.Bullet, Color.Black, Color.White)
                         Else
                             Dim g2 As Graphics = Graphics.FromImage(b)
                             Dim rect As New Rectangle(0, 0, sz, sz2.Height)
 
-                            ControlPaint.DrawMenuGlyph(g2, rect, MenuGlyph.Checkmark)
+                            ControlPaint.DrawMenuGlyph(g2, rect, MenuGlyph.Checkmark, Color.Black, Color.White)
                         End If
 
                         ' The corner pixel's colour is made transparent, so only the glyph
@@ -502,11 +502,11 @@ Public Class DotNetMenuProvider
                     ' In right-to-left layout the text starts 13 pixels in; otherwise it
                     ' starts 6 pixels past the margin.
                     ifRct.X += 13
-                    menuStringFormat.FormatFlags = StringFormatFlags.DirectionRightToLeft Or StringFormatFlags.NoClip
+                    menuStringFormat.FormatFlags = StringFormatFlags.DirectionRightToLeft Or StringFormatFlags.NoWrap Or StringFormatFlags.NoClip
                     shortcutStringFormat.FormatFlags = StringFormatFlags.DirectionRightToLeft Or StringFormatFlags.NoClip
                 Else
                     ifRct.X += marginWidth + 6
-                    menuStringFormat.FormatFlags = StringFormatFlags.NoClip
+                    menuStringFormat.FormatFlags = StringFormatFlags.NoWrap Or StringFormatFlags.NoClip
                     shortcutStringFormat.FormatFlags = StringFormatFlags.NoClip
                 End If
 

@@ -45,6 +45,15 @@ Public Class MenuTests
         Return b
     End Function
 
+    Private Function HasDarkPixels(ByVal b As Bitmap, ByVal area As Rectangle) As Boolean
+        For x As Integer = area.Left To area.Right - 1
+            For y As Integer = area.Top To area.Bottom - 1
+                If b.GetPixel(x, y).GetBrightness() < 0.3 Then Return True
+            Next
+        Next
+        Return False
+    End Function
+
     <Fact>
     Public Sub ProviderExtendsMenuItemsAndOwnerDrawsThem()
         Dim extender As IExtenderProvider = Provider
@@ -84,6 +93,11 @@ Public Class MenuTests
         Using b As Bitmap = Draw(check, DrawItemState.Checked)
             Assert.True(Same(Provider.Colours.CheckedBackground.Color, b.GetPixel(2, 3)))
             Assert.True(Same(Provider.Colours.HotBorder.Color, b.GetPixel(1, 2)))
+            Assert.True(HasDarkPixels(b, New Rectangle(5, 4, 16, 16)))
+        End Using
+        check.RadioCheck = True
+        Using b As Bitmap = Draw(check, DrawItemState.Checked)
+            Assert.True(HasDarkPixels(b, New Rectangle(5, 4, 16, 16)))
         End Using
 
         Assert.Equal(New Size(4, 4), Measure(separator))
@@ -92,11 +106,38 @@ Public Class MenuTests
             Assert.True(Same(Provider.Colours.MenuBackground.Color, b.GetPixel(60, 1)))
         End Using
 
+        ' A caption wider than its item stays on the one line it was measured on.
+        Using b As Bitmap = Draw(Item("Open the recent file list", -1), DrawItemState.None)
+            Assert.False(HasDarkPixels(b, New Rectangle(0, 0, 150, 5)))
+        End Using
+
         Menu.RightToLeft = RightToLeft.Yes
         Using b As Bitmap = Draw(open, DrawItemState.None)
             Assert.True(Same(Provider.Colours.MenuMargin.Color, b.GetPixel(148, 1)))
             Assert.True(Same(Provider.Colours.MenuBackground.Color, b.GetPixel(1, 1)))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub OpenBarItemsGetATabAndHoveredOnesAFrame()
+        Dim bar As New MainMenu()
+        Dim file As MenuItem = bar.MenuItems.Add("File")
+        Provider.SetDrawSpecial(file, True)
+
+        Using b As Bitmap = Draw(file, DrawItemState.Selected)
+            Assert.True(Same(Provider.Colours.MenuMargin.Color, b.GetPixel(10, 10)))
+            Assert.True(Same(SystemColors.ControlDarkDark, b.GetPixel(0, 10)))
+            Assert.True(Same(SystemColors.ControlDarkDark, b.GetPixel(60, 1)))
+            Assert.True(Same(SystemColors.ControlDarkDark, b.GetPixel(149, 10)))
+            Assert.True(Same(Provider.Colours.MenuMargin.Color, b.GetPixel(60, 22)))
+        End Using
+        Assert.Equal(150, Provider.lastItemWidth)
+
+        Using b As Bitmap = Draw(file, DrawItemState.HotLight)
+            Assert.True(Same(Provider.Colours.HotBackground.Color, b.GetPixel(10, 10)))
+            Assert.True(Same(Provider.Colours.HotBorder.Color, b.GetPixel(60, 1)))
+        End Using
+        Assert.Equal(0, Provider.lastItemWidth)
     End Sub
 
     <Fact>
