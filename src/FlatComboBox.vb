@@ -436,7 +436,7 @@ Public Class FlatComboBox
             Case Win32.WM_PAINT
                 ' The native combo paints first, then the flat look is drawn over it. Exit Sub
                 ' keeps the base from handling the message a second time.
-                MyBase.DefWndProc(m)
+                MyBase.WndProc(m)
                 DrawFlatCombo()
                 Exit Sub
 

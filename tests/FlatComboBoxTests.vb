@@ -23,6 +23,7 @@ Public Class FlatComboBoxTests
         combo.InitialText = "Choose a font"
         combo.Items.AddRange(New Object() {"Tahoma", "Verdana"})
         Dim other As New TextBox()
+        other.Top = 40
         Using form As New Form()
             form.Controls.Add(other)
             form.Controls.Add(combo)
@@ -31,6 +32,14 @@ Public Class FlatComboBoxTests
             Application.DoEvents()
             Assert.Equal("Choose a font", combo.Text)
             Assert.Equal(SystemColors.ControlDark, combo.ForeColor)
+
+            ' The flat look is painted over the combo's own painting, as the screen shows it.
+            combo.Refresh()
+            Using b As New Bitmap(combo.Width, combo.Height), g As Graphics = Graphics.FromImage(b)
+                g.CopyFromScreen(combo.PointToScreen(Point.Empty), Point.Empty, b.Size)
+                Assert.True(Same(Color.White, b.GetPixel(1, 1)))
+                Assert.True(Same(SystemColors.Window, b.GetPixel(60, 17)))
+            End Using
 
             combo.Focus()
             Application.DoEvents()

@@ -11,6 +11,7 @@
  */
 #include <X11/Xlib.h>
 #include <X11/Xutil.h>
+#include <dlfcn.h>
 #include <pthread.h>
 #include <stdint.h>
 #include <stdlib.h>
@@ -55,12 +56,36 @@ static int end(XErrorHandler previous)
 #define MAX_DCS 64
 static void *dcs[MAX_DCS];
 
+/* Mono's own connection (XplatUIX11.DisplayHandle, read through Mono's embedding API). A DC
+ * drawn on it lands after what Mono has painted so far, in order as on Windows; on this
+ * library's connection it could arrive first and be painted over. */
+static Display *mono_display(void)
+{
+    void *(*image_loaded)(const char *) = dlsym(RTLD_DEFAULT, "mono_image_loaded");
+    void *(*class_from_name)(void *, const char *, const char *) = dlsym(RTLD_DEFAULT, "mono_class_from_name");
+    void *(*field_from_name)(void *, const char *) = dlsym(RTLD_DEFAULT, "mono_class_get_field_from_name");
+    void *(*class_vtable)(void *, void *) = dlsym(RTLD_DEFAULT, "mono_class_vtable");
+    void *(*domain_get)(void) = dlsym(RTLD_DEFAULT, "mono_domain_get");
+    void (*static_get_value)(void *, void *, void *) = dlsym(RTLD_DEFAULT, "mono_field_static_get_value");
+    void *image, *klass = NULL, *field = NULL;
+    Display *mono = NULL;
+    if (image_loaded && class_from_name && field_from_name && class_vtable && domain_get && static_get_value) {
+        image = image_loaded("System.Windows.Forms");
+        if (image != NULL) klass = class_from_name(image, "System.Windows.Forms", "XplatUIX11");
+        if (klass != NULL) field = field_from_name(klass, "DisplayHandle");
+        if (field != NULL) static_get_value(class_vtable(domain_get(), klass), field, &mono);
+    }
+    return mono;
+}
+
 void *GetDC(Window hwnd)
 {
     void *graphics = NULL;
     int i;
     XErrorHandler previous = begin();
-    if (display != NULL && GdipCreateFromXDrawable_linux(hwnd, display, &graphics) != 0) graphics = NULL;
+    Display *target = mono_display();
+    if (target == NULL) target = display;
+    if (target != NULL && GdipCreateFromXDrawable_linux(hwnd, target, &graphics) != 0) graphics = NULL;
     if (graphics != NULL) {
         for (i = 0; i < MAX_DCS && dcs[i] != NULL; i++) ;
         if (i < MAX_DCS) dcs[i] = graphics;
