@@ -9,7 +9,7 @@ Public Class ExampleForm
     Private MenuProvider As New DotNetMenuProvider()
     Private Images As New ImageList()
     Private MainMenu As New MainMenu()
-    Private ContextMenu As New ContextMenu()
+    Private EditMenu As New ContextMenu()
     Private DropDownMenu As New ContextMenu()
     Private WithEvents TextBoxItem As New DotNetToolbarTextBoxItem()
     Private WithEvents ComboBoxItem As New DotNetToolbarComboBoxItem()
@@ -49,11 +49,11 @@ Public Class ExampleForm
         AddMenuItem(viewMenu, "&Small", -1).RadioCheck = True
         Menu = MainMenu
 
-        AddMenuItem(ContextMenu.MenuItems, "Cu&t", 2)
-        AddMenuItem(ContextMenu.MenuItems, "&Copy", 3).Shortcut = Shortcut.CtrlC
-        AddMenuItem(ContextMenu.MenuItems, "-", -1)
-        AddMenuItem(ContextMenu.MenuItems, "&Paste", 4).Enabled = False
-        MyBase.ContextMenu = ContextMenu
+        AddMenuItem(EditMenu.MenuItems, "Cu&t", 2)
+        AddMenuItem(EditMenu.MenuItems, "&Copy", 3).Shortcut = Shortcut.CtrlC
+        AddMenuItem(EditMenu.MenuItems, "-", -1)
+        AddMenuItem(EditMenu.MenuItems, "&Paste", 4).Enabled = False
+        ContextMenu = EditMenu
 
         AddMenuItem(DropDownMenu.MenuItems, "&Recent file", 0)
         AddMenuItem(DropDownMenu.MenuItems, "&Other file", -1).Checked = True
