@@ -56,9 +56,11 @@ static int end(XErrorHandler previous)
 #define MAX_DCS 64
 static void *dcs[MAX_DCS];
 
-/* Mono's own connection (XplatUIX11.DisplayHandle, read through Mono's embedding API). A DC
- * drawn on it lands after what Mono has painted so far, in order as on Windows; on this
+/* Mono's own connection (XplatUIX11.DisplayHandle, read once through Mono's embedding API). A
+ * DC drawn on it lands after what Mono has painted so far, in order as on Windows; on this
  * library's connection it could arrive first and be painted over. */
+static Display *mono;
+
 static Display *mono_display(void)
 {
     void *(*image_loaded)(const char *) = dlsym(RTLD_DEFAULT, "mono_image_loaded");
@@ -68,7 +70,6 @@ static Display *mono_display(void)
     void *(*domain_get)(void) = dlsym(RTLD_DEFAULT, "mono_domain_get");
     void (*static_get_value)(void *, void *, void *) = dlsym(RTLD_DEFAULT, "mono_field_static_get_value");
     void *image, *klass = NULL, *field = NULL;
-    Display *mono = NULL;
     if (image_loaded && class_from_name && field_from_name && class_vtable && domain_get && static_get_value) {
         image = image_loaded("System.Windows.Forms");
         if (image != NULL) klass = class_from_name(image, "System.Windows.Forms", "XplatUIX11");
@@ -83,7 +84,7 @@ void *GetDC(Window hwnd)
     void *graphics = NULL;
     int i;
     XErrorHandler previous = begin();
-    Display *target = mono_display();
+    Display *target = mono != NULL ? mono : mono_display();
     if (target == NULL) target = display;
     if (target != NULL && GdipCreateFromXDrawable_linux(hwnd, target, &graphics) != 0) graphics = NULL;
     if (graphics != NULL) {
@@ -110,7 +111,6 @@ int ReleaseDC(Window hwnd, void *hdc)
             released = 1;
         }
     }
-    if (display != NULL) XFlush(display);
     end(previous);
     return released;
 }
