@@ -219,8 +219,12 @@ Public Class DotNetMenuProvider
 
                 If mi.Shortcut <> Shortcut.None Then
                     ' The three leading spaces leave a gap between the caption and the
-                    ' right-aligned shortcut.
-                    s.Width += g.MeasureString("   " + GetFriendlyShortcut(mi.Shortcut), menuFont).Width
+                    ' right-aligned shortcut, which is drawn in the caption's font.
+                    If mi.DefaultItem Then
+                        s.Width += g.MeasureString("   " + GetFriendlyShortcut(mi.Shortcut), menuBoldFont).Width
+                    Else
+                        s.Width += g.MeasureString("   " + GetFriendlyShortcut(mi.Shortcut), menuFont).Width
+                    End If
                 End If
 
                 ' Items are at least 23 pixels high, or as high as the text if that is taller.

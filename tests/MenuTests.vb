@@ -67,6 +67,13 @@ Public Class MenuTests
         Assert.Equal(23, plainSize.Height)
         open.Shortcut = Shortcut.CtrlO
         Assert.True(Measure(open).Width > plainSize.Width)
+        ' A default item draws its caption and its shortcut in bold, and is measured for both.
+        open.DefaultItem = True
+        Using b As New Bitmap(10, 10), g As Graphics = Graphics.FromImage(b), bold As New Font(SystemInformation.MenuFont, FontStyle.Bold)
+            Dim need As Single = 23 + g.MeasureString("Open", bold).Width + 8 + g.MeasureString("   Ctrl+O", bold).Width
+            Assert.True(Measure(open).Width >= Math.Floor(need))
+        End Using
+        open.DefaultItem = False
 
         Using b As Bitmap = Draw(open, DrawItemState.None)
             Assert.True(Same(Provider.Colours.MenuMargin.Color, b.GetPixel(1, 1)))
