@@ -82,6 +82,7 @@ Public Class DotNetToolbarButtonItem
             Return _Text
         End Get
         Set(ByVal Value As String)
+            If Value Is Nothing Then Value = ""
             _Text = Value
             If Toolbar IsNot Nothing Then Toolbar.CalculateLayout()
         End Set
@@ -175,6 +176,10 @@ Public Class DotNetToolbarButtonItem
                     ' centres over the same area as the image.
                     If DropDown Then rectDraw.Width = rectDraw.Width - 11
                 End If
+            ElseIf Toolbar.TextAlign = DotNetToolbarTextAlign.Right Then
+                fmt = leftTextFormat
+            Else
+                fmt = centreTextFormat
             End If
 
             If Enabled = True Then

@@ -82,4 +82,13 @@ Friend Module Helpers
         Return a.ToArgb() = b.ToArgb()
     End Function
 
+    Function HasDarkPixels(ByVal b As Bitmap, ByVal area As Rectangle) As Boolean
+        For x As Integer = area.Left To area.Right - 1
+            For y As Integer = area.Top To area.Bottom - 1
+                If b.GetPixel(x, y).GetBrightness() < 0.3 Then Return True
+            Next
+        Next
+        Return False
+    End Function
+
 End Module

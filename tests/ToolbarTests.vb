@@ -38,6 +38,8 @@ Public Class ToolbarTests
         Dim toolbar As New TestToolbar()
         toolbar.ImageList = Images(16)
         Dim first As DotNetToolbarButtonItem = Button(toolbar, "")
+        ' Text set to Nothing from code counts as no text.
+        first.Text = Nothing
         Dim second As DotNetToolbarButtonItem = Button(toolbar, "")
         Dim grouped As DotNetToolbarButtonItem = Button(toolbar, "", 2)
         grouped.BeginGroup = True
@@ -67,6 +69,7 @@ Public Class ToolbarTests
         Dim plain As DotNetToolbarButtonItem = Button(toolbar, "A")
         Dim drop As DotNetToolbarButtonItem = Button(toolbar, "A much longer caption")
         drop.DropDown = True
+        Dim textOnly As DotNetToolbarButtonItem = Button(toolbar, "&B", -1)
         Using form As Form = Show(toolbar)
             Dim rightHeight As Integer = toolbar.Height
             Dim rightWidth As Integer = plain.ButtonBounds.Width
@@ -74,6 +77,14 @@ Public Class ToolbarTests
             Assert.Equal(drop.ButtonBounds.Width - 11, plain.ButtonBounds.Width)
             Assert.True(plain.ButtonBounds.Width > rightWidth)
             Assert.True(toolbar.Height > rightHeight)
+
+            ' Text with no image is centred in the shared width, its mnemonic marker not drawn.
+            Using b As New Bitmap(toolbar.Width, toolbar.Height), g As Graphics = Graphics.FromImage(b)
+                toolbar.PaintTo(g)
+                Dim r As Rectangle = textOnly.ButtonBounds
+                Assert.False(HasDarkPixels(b, New Rectangle(r.X, r.Y, r.Width \ 3, r.Height)))
+                Assert.True(HasDarkPixels(b, r))
+            End Using
         End Using
     End Sub
 
