@@ -447,6 +447,7 @@ CalculateAgain:
                 ' Hidden items get empty outer bounds, so mouse hit tests skip them and their
                 ' tooltip area is updated.
                 If System.Drawing.Rectangle.Empty <> button.OuterBounds Then
+                    previousBounds = button.OuterBounds
                     button.OuterBounds = System.Drawing.Rectangle.Empty
 
                     If Not ToolTipWindow Is Nothing And previousBounds <> button.OuterBounds Then
@@ -755,7 +756,8 @@ CalculateAgain:
 
         Else
 
-            If e.Button = Windows.Forms.MouseButtons.Left Then
+            ' Only a release that follows a press on the toolbar clicks.
+            If e.Button = Windows.Forms.MouseButtons.Left And buttonPushed Then
 
                 If highlightedButton IsNot Nothing Then
                     If TypeOf highlightedButton Is DotNetToolbarButtonItem Then
@@ -809,7 +811,7 @@ CalculateAgain:
 
         For Each button In Buttons
 
-            If Buttons.IndexOf(button) < chevronIndex Then Continue For
+            If Buttons.IndexOf(button) < chevronIndex Or Not button.Visible Then Continue For
 
             If TypeOf button Is DotNetToolbarButtonItem And Not TypeOf button Is DotNetToolbarIconButtonItem Then
                 buttonItem = button

@@ -157,6 +157,25 @@ Public Class ToolbarTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Clicks the chevron and returns the captions of the menu it shows. Mono keeps the open menu's
+    ''' tracker on the form, where a call posted before the click reads the menu and closes it.
+    ''' </summary>
+    Private Shared Function ChevronMenu(ByVal toolbar As TestToolbar, ByVal form As Form) As String()
+        Dim captions As New List(Of String)
+        Dim flags As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance
+        form.BeginInvoke(New MethodInvoker(Sub()
+                                               Dim tracker As Object = GetType(Control).GetProperty("ActiveTracker", flags).GetValue(form, Nothing)
+                                               Dim menu As ContextMenu = CType(tracker.GetType().GetField("TopMenu", flags).GetValue(tracker), ContextMenu)
+                                               For Each mi As MenuItem In menu.MenuItems
+                                                   captions.Add(mi.Text)
+                                               Next
+                                               GetType(ContextMenu).GetMethod("Hide", flags).Invoke(menu, Nothing)
+                                           End Sub))
+        toolbar.ClickAt(toolbar.Width - 5, toolbar.Height \ 2)
+        Return captions.ToArray()
+    End Function
+
     <Fact>
     Public Sub OverflowedItemsMoveToTheChevronMenu()
         Dim toolbar As TestToolbar = CType(Watched(New TestToolbar()), TestToolbar)
@@ -190,6 +209,10 @@ Public Class ToolbarTests
             choose.Invoke(toolbar, New Object() {New TaggedMenuItem("Item 5", items(5)), EventArgs.Empty})
             Assert.True(menuClicked)
             Assert.Equal(1, Clicked.Count)
+
+            ' The chevron's menu lists the overflowed items that are not hidden.
+            items(4).Visible = False
+            Assert.Equal(New String() {"Item 3", "Item 5"}, ChevronMenu(toolbar, form))
         End Using
     End Sub
 
