@@ -548,7 +548,7 @@ Public Class DotNetToolbarIconButtonItem
         Catch
 
         Finally
-            iconStretched.Dispose()
+            If Not iconStretched Is Nothing Then iconStretched.Dispose()
         End Try
     End Sub
 End Class
