@@ -364,7 +364,8 @@ Public Class FlatComboBox
 
     Protected Overrides Sub OnHandleDestroyed(ByVal e As System.EventArgs)
         ' The subclass is detached before the base destroys the handle, so it never stays attached
-        ' to a dead window.
+        ' to a dead window, and the leave timer stops polling it.
+        mouseLeaveTimer.Enabled = False
         If Not _textBoxWindow Is Nothing Then
             _textBoxWindow.ReleaseHandle()
             _textBoxWindow = Nothing
@@ -510,6 +511,7 @@ Public Class FlatComboBox
             End If
 
             colours.Dispose()
+            mouseLeaveTimer.Dispose()
 
         End If
 

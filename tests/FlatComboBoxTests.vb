@@ -13,6 +13,10 @@ Public Class TestComboBox
     Public Sub Send(ByRef m As Message)
         WndProc(m)
     End Sub
+
+    Public Sub Recreate()
+        RecreateHandle()
+    End Sub
 End Class
 
 Public Class FlatComboBoxTests
@@ -56,6 +60,12 @@ Public Class FlatComboBoxTests
             ' The reflected edit-update command reaches the subclass's hook.
             combo.Send(Message.Create(combo.Handle, 8465, New IntPtr(6 << 16), IntPtr.Zero))
             Assert.Equal(1, combo.TextUpdates)
+
+            ' The leave timer that a mouse move over the edit box starts stops with the handle.
+            GetType(FlatComboBox).GetMethod("OnTextBoxMouseMove", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(combo, Nothing)
+            combo.Recreate()
+            Threading.Thread.Sleep(60)
+            Application.DoEvents()
         End Using
     End Sub
 
