@@ -31,9 +31,12 @@ Friend Class ButtonIconEditor
     End Sub
     Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
         ' The image list is captured only here, so PaintValue draws nothing until the grid has
-        ' asked for the edit style. The cast throws if the instance is not a
+        ' asked for the edit style. With several items selected the instance is an array, and
+        ' the first item's list is used. The cast throws if the instance is not a
         ' DotNetToolbarButtonItem.
-        il = CType(context.Instance, DotNetToolbarButtonItem).ImageList
+        Dim instance As Object = context.Instance
+        If TypeOf instance Is Object() Then instance = CType(instance, Object())(0)
+        il = CType(instance, DotNetToolbarButtonItem).ImageList
         Return imageEditor.GetEditStyle(context)
     End Function
 End Class

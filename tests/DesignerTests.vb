@@ -158,6 +158,8 @@ Public Class DesignerTests
         Dim editor As UITypeEditor = CType(TypeDescriptor.GetProperties(button)("ImageIndex").GetEditor(GetType(UITypeEditor)), UITypeEditor)
         Assert.Equal("ButtonIconEditor", editor.GetType().Name)
         Assert.True(Same(Color.Blue, PaintValue(editor, New GridContext(button, Nothing), 2)))
+        ' With several items selected the grid's instance is an array of them.
+        Assert.True(Same(Color.Lime, PaintValue(editor, New GridContext(New Object() {button, New DotNetToolbarButtonItem()}, Nothing), 1)))
 
         Dim provider As DotNetMenuProvider = CType(Host.CreateComponent(GetType(DotNetMenuProvider)), DotNetMenuProvider)
         provider.ImageList = Images(16)
