@@ -169,16 +169,17 @@ Friend Class DotNetToolbarDesigner
             Case &H200
                 ' Handle mouse move here
                 Dim intLParam As Integer = m.LParam.ToInt32
-                ' LParam packs x in the low 16 bits and y in the high 16 bits. For example,
-                ' 10*65536+30 = 655390 splits into x=30, y=10.
-                Dim ClickPoint As New System.Drawing.Point(intLParam Mod 65536, intLParam \ 65536)
+                ' LParam packs x in the low 16 bits and y in the high 16 bits, each signed. For
+                ' example, 10*65536+30 = 655390 splits into x=30, y=10.
+                Dim ClickPoint As New System.Drawing.Point((intLParam << 16) >> 16, intLParam >> 16)
                 Dim pt As Point = Toolbar.PointToScreen(ClickPoint)
                 ' Moves over an item or the add link go to the toolbar for hover feedback. All
                 ' others keep default designer handling, such as selection and dragging.
                 If GetHitTest(pt) Then
-                    ' Only a WParam of exactly 1 is reported as a left-button move. Every
-                    ' other value is reported as no button.
-                    If m.WParam.ToInt32 = &H1 Then
+                    ' A WParam with the left-button flag (1) set is reported as a left-button
+                    ' move, whatever keys are held with it. Every other value is reported as no
+                    ' button.
+                    If (m.WParam.ToInt32 And &H1) <> 0 Then
                         Toolbar.DoMouseMove(New MouseEventArgs(MouseButtons.Left, 1, ClickPoint.X, ClickPoint.Y, 0))
                     Else
                         Toolbar.DoMouseMove(New MouseEventArgs(MouseButtons.None, 1, ClickPoint.X, ClickPoint.Y, 0))
