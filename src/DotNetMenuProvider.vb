@@ -84,8 +84,8 @@ Public Class DotNetMenuProvider
 
                 Case Win32.WM_DESTROY
                     ' When the owner form's own window is destroyed, the hook is removed so it
-                    ' does not outlive the form.
-                    If cwp.hwnd.ToInt32() = _ownerForm.Handle.ToInt32 And Not hookHandle.Equals(IntPtr.Zero) Then
+                    ' does not outlive the form. A window that is only being recreated keeps it.
+                    If cwp.hwnd.ToInt32() = _ownerForm.Handle.ToInt32 And Not hookHandle.Equals(IntPtr.Zero) And Not _ownerForm.RecreatingHandle Then
                         Win32.UnhookWindowsHookEx(hookHandle)
                         hookHandle = IntPtr.Zero
                     End If
@@ -475,6 +475,8 @@ Public Class DotNetMenuProvider
                             g.DrawImage(camel, r, 0, 0, camel.Width, camel.Height, GraphicsUnit.Pixel, _Colours.BlendAttributes)
                         End If
                     End If
+                    ' The image list hands out a new copy of the image, which is drawn only here.
+                    camel.Dispose()
                 Else
                     If bChecked Then
                         Dim b As New Bitmap(sz, sz2.Height)
@@ -484,11 +486,13 @@ Public Class DotNetMenuProvider
                             Dim rect As New Rectangle(0, 0, sz, sz2.Height)
 
                             ControlPaint.DrawMenuGlyph(g2, rect, MenuGlyph.Bullet, Color.Black, Color.White)
+                            g2.Dispose()
                         Else
                             Dim g2 As Graphics = Graphics.FromImage(b)
                             Dim rect As New Rectangle(0, 0, sz, sz2.Height)
 
                             ControlPaint.DrawMenuGlyph(g2, rect, MenuGlyph.Checkmark, Color.Black, Color.White)
+                            g2.Dispose()
                         End If
 
                         ' The corner pixel's colour is made transparent, so only the glyph
@@ -497,6 +501,7 @@ Public Class DotNetMenuProvider
 
                         r.Offset(2, 0)
                         g.DrawImage(b, r)
+                        b.Dispose()
                     End If
                 End If
 
@@ -563,7 +568,12 @@ Public Class DotNetMenuProvider
         End Set
     End Property
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        ' Clearing the owner form removes the thread hook.
+        OwnerForm = Nothing
         menuFont.Dispose()
+        menuBoldFont.Dispose()
+        menuStringFormat.Dispose()
+        shortcutStringFormat.Dispose()
         _Colours.Dispose()
         MyBase.Dispose(disposing)
     End Sub

@@ -28,12 +28,11 @@ Friend Class MenuWindowHook
                 m.Result = IntPtr.Zero
             Case &H317 'WM_PRINT
                 ' For WM_PRINT the base renders first, then the frame is drawn over that
-                ' output into the supplied DC.
+                ' output into the supplied DC, which stays the caller's to release.
                 MyBase.WndProc(m)
                 Dim hdc As IntPtr = m.WParam
                 Dim g As Graphics = Graphics.FromHdc(hdc)
                 DrawBorder(g)
-                Win32.ReleaseDC(m.HWnd, hdc)
                 g.Dispose()
             Case Else
                 MyBase.WndProc(m)
