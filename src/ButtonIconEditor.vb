@@ -19,6 +19,8 @@ Friend Class ButtonIconEditor
         Return imageEditor.GetPaintValueSupported(context)
     End Function
     Public Overrides Sub PaintValue(ByVal e As PaintValueEventArgs)
+        ' The editor is shared by all items, so the list is taken from the item being painted.
+        If Not e.Context Is Nothing Then GetEditStyle(e.Context)
         If il Is Nothing Then Return
         If il.Images.Count = 0 Then Return
         If Not imageEditor Is Nothing And TypeOf e.Value Is Integer Then
@@ -30,9 +32,9 @@ Friend Class ButtonIconEditor
         End If
     End Sub
     Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
-        ' The image list is captured only here, so PaintValue draws nothing until the grid has
-        ' asked for the edit style. With several items selected the instance is an array, and
-        ' the first item's list is used. The cast throws if the instance is not a
+        ' The image list is captured here, and by PaintValue through here, so a paint with no
+        ' context uses the list last captured. With several items selected the instance is an
+        ' array, and the first item's list is used. The cast throws if the instance is not a
         ' DotNetToolbarButtonItem.
         Dim instance As Object = context.Instance
         If TypeOf instance Is Object() Then instance = CType(instance, Object())(0)

@@ -627,8 +627,9 @@ Friend Class TimIconEditor
         Return imageEditor.GetPaintValueSupported(context)
     End Function
     Public Overloads Overrides Sub PaintValue(ByVal e As System.Drawing.Design.PaintValueEventArgs)
-        ' Nothing is painted until GetEditStyle has found an image list, or when the list is
-        ' empty.
+        ' The editor is shared by all menu items, so the list is looked up for the item being
+        ' painted. Nothing is painted until an image list is found, or when the list is empty.
+        If Not e.Context Is Nothing Then FindImageList(e.Context)
         If il Is Nothing Then Exit Sub
         If il.Images.Count = 0 Then Exit Sub
 
