@@ -843,6 +843,10 @@ CalculateAgain:
 
         cm.Show(Me, location)
         mp.ImageList = Nothing
+        ' The chosen item's click can come as a posted message after Show returns, so the menu and
+        ' its provider are released from the queue, behind it.
+        BeginInvoke(New MethodInvoker(AddressOf cm.Dispose))
+        BeginInvoke(New MethodInvoker(AddressOf mp.Dispose))
 
     End Sub
 
