@@ -61,15 +61,13 @@ Public Class DotNetMenuProvider
     End Property
     Private Function OnHookProc(ByVal code As Integer, ByVal wparam As IntPtr, ByRef cwp As Win32.CWPSTRUCT) As Integer
         If code = Win32.HC_ACTION Then
-            Dim charsReturned As Integer
             Dim className As String
 
             Select Case cwp.message
                 Case Win32.WM_CREATE
                     Dim buffer As New System.Text.StringBuilder(64)
 
-                    className = String.Empty
-                    charsReturned = Win32.GetClassName(cwp.hwnd, buffer, buffer.Capacity)
+                    Win32.GetClassName(cwp.hwnd, buffer, buffer.Capacity)
                     className = buffer.ToString()
 
                     ' "#32768" is the window class Windows uses for popup menus, so only menu
@@ -251,7 +249,7 @@ Public Class DotNetMenuProvider
     ''' Draws a 4-pixel gradient shadow down the right edge of an open main-menu item, then a
     ''' diagonal gradient over its top 4 pixels to fade the corner.
     ''' </summary>
-    Private Sub DoText(ByVal g As Graphics, ByVal wrct As Rectangle)
+    Private Sub DrawItemShadow(ByVal g As Graphics, ByVal wrct As Rectangle)
         With wrct
             Dim point1 As New Point(.Right, 0)
             Dim point2 As New Point(.Right + 4, 0)
@@ -306,7 +304,7 @@ Public Class DotNetMenuProvider
 
                 ' calculate width
                 If Not _rtl Then
-                    ' Widening by 4 covers the strip where DoText draws the shadow, so a
+                    ' Widening by 4 covers the strip where DrawItemShadow draws the shadow, so a
                     ' shadow from an earlier draw is painted over.
                     r.Width += 4
                 End If
@@ -363,7 +361,7 @@ Public Class DotNetMenuProvider
                     g.DrawLine(SystemPens.ControlDarkDark, r.X + r.Width, r.Y, r.X + r.Width, r.Y + r.Height)
 
                     If Not _rtl Then
-                        DoText(e.Graphics, e.Bounds)
+                        DrawItemShadow(e.Graphics, e.Bounds)
                     End If
 
                     lastItemWidth = e.Bounds.Width
@@ -450,7 +448,7 @@ Public Class DotNetMenuProvider
                 If Not GetImageIndex(mi) = -1 Then
                     ' An index outside the image list throws, and the outer Catch then stops
                     ' drawing this item.
-                    Dim camel As Bitmap = CType(_imageList.Images.Item(GetImageIndex(mi)), Bitmap)
+                    Dim itemImage As Bitmap = CType(_imageList.Images.Item(GetImageIndex(mi)), Bitmap)
 
                     If bDisabled Then
                         ' A disabled image is greyed into a temporary bitmap, then drawn with
@@ -458,7 +456,7 @@ Public Class DotNetMenuProvider
                         Dim b As New Bitmap(_imageList.ImageSize.Width, _imageList.ImageSize.Height)
                         Dim gd As Graphics = Graphics.FromImage(b)
 
-                        ControlPaint.DrawImageDisabled(gd, camel, 0, 0, SystemColors.Control)
+                        ControlPaint.DrawImageDisabled(gd, itemImage, 0, 0, SystemColors.Control)
                         gd.Dispose()
 
                         e.Graphics.DrawImage(b, r, 0, 0, _imageList.ImageSize.Width, _imageList.ImageSize.Height, GraphicsUnit.Pixel, _Colours.DisabledBlendAttributes)
@@ -468,15 +466,15 @@ Public Class DotNetMenuProvider
                             ' A selected icon gets a shadow at +1,+1, and the icon itself is
                             ' drawn at -1,-1 from its normal place, so it looks raised.
                             r.Offset(1, 1)
-                            e.Graphics.DrawImage(camel, r, 0, 0, r.Width, r.Height, GraphicsUnit.Pixel, _Colours.ShadowBlendAttributes)
+                            e.Graphics.DrawImage(itemImage, r, 0, 0, r.Width, r.Height, GraphicsUnit.Pixel, _Colours.ShadowBlendAttributes)
                             r.Offset(-2, -2)
-                            g.DrawImage(camel, r)
+                            g.DrawImage(itemImage, r)
                         Else
-                            g.DrawImage(camel, r, 0, 0, camel.Width, camel.Height, GraphicsUnit.Pixel, _Colours.BlendAttributes)
+                            g.DrawImage(itemImage, r, 0, 0, itemImage.Width, itemImage.Height, GraphicsUnit.Pixel, _Colours.BlendAttributes)
                         End If
                     End If
                     ' The image list hands out a new copy of the image, which is drawn only here.
-                    camel.Dispose()
+                    itemImage.Dispose()
                 Else
                     If bChecked Then
                         Dim b As New Bitmap(sz, sz2.Height)
