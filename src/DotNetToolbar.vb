@@ -15,8 +15,7 @@ Imports System.Runtime.InteropServices
 #Region " Win32 structures "
     ''' <summary>
     ''' This mirrors the header at the start of every WM_NOTIFY lParam, so the field order must not
-    ''' change. It is a class rather than a structure so that PtrToStructure can fill an existing
-    ''' instance.
+    ''' change.
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)> _
     Private Class NMHDR
@@ -77,8 +76,7 @@ Imports System.Runtime.InteropServices
     Friend Const separatorWidth As Integer = 8
 
     ''' <summary>
-    ''' These values match the literal 3/3 offset and +6/+5 growth used for outer bounds in
-    ''' CalculateLayout. Only the left and right values are read by name.
+    ''' CalculateLayout grows each item's inner bounds by these values to give its outer bounds.
     ''' </summary>
     Friend Const itemPaddingLeft As Integer = 3
     Friend Const itemPaddingTop As Integer = 3
@@ -434,7 +432,7 @@ CalculateAgain:
 
         ' Items start at x 10 after the grab handle, or at 4 without it.
         If _DrawGrabHandle Then
-            knownWidth = 10
+            knownWidth = leftPadding
         Else
             knownWidth = 4
         End If
@@ -462,7 +460,7 @@ CalculateAgain:
             ' Adds an 8 px gap before an item that starts a group. OnPaint draws the group line
             ' inside this gap.
             If (button.BeginGroup) Then
-                knownWidth += 8
+                knownWidth += separatorWidth
             End If
 
             previousBounds = button.OuterBounds
@@ -491,10 +489,10 @@ CalculateAgain:
 
             ' The outer bounds grow the inner bounds by 3 on the left and top, 3 on the right and
             ' 2 on the bottom. For example, inner (10,5,40,22) becomes outer (7,2,46,27).
-            r1.Offset(-3, -3)
+            r1.Offset(-itemPaddingLeft, -itemPaddingTop)
 
-            r1.Width += 6
-            r1.Height += 5
+            r1.Width += itemPaddingLeft + itemPaddingRight
+            r1.Height += itemPaddingTop + itemPaddingBottom
 
             button.OuterBounds = r1
 
@@ -547,8 +545,7 @@ CalculateAgain:
                     ' Overflowed items get empty outer bounds only when a tooltip window exists.
                     ' Painting and hover detection stop at chevronIndex either way.
                     If Not ToolTipWindow Is Nothing Then
-                        r1 = New Rectangle(0, 0, 0, 0)
-                        button.OuterBounds = r1
+                        button.OuterBounds = Rectangle.Empty
                         ToolTipWindow.UpdateTool(button)
                     End If
 
@@ -692,11 +689,6 @@ CalculateAgain:
                             Return
                         End If
                     End If
-                    buttonPushed = True
-                    Invalidate()
-                Else
-                    buttonPushed = True
-                    Invalidate()
                 End If
                 buttonPushed = True
                 Invalidate()
@@ -741,7 +733,6 @@ CalculateAgain:
     ''' the arrow zone does nothing because the drop-down was handled on mouse down.
     ''' </summary>
     Protected Overrides Sub OnMouseUp(ByVal e As System.Windows.Forms.MouseEventArgs)
-        Dim button As DotNetToolbarItem
         Dim r1 As Rectangle
 
         If DesignMode Then
@@ -773,15 +764,14 @@ CalculateAgain:
                         If DirectCast(highlightedButton, DotNetToolbarButtonItem).MenuInvoke Is Nothing Then
                             RaiseEvent ButtonClick(Me, New DotNetToolbarItemClickEventArgs(highlightedButton))
                         Else
-                            Dim clickButton As DotNetToolbarButtonItem = highlightedButton
-                            clickButton.MenuInvoke.PerformClick()
+                            DirectCast(highlightedButton, DotNetToolbarButtonItem).MenuInvoke.PerformClick()
                         End If
                     Else
                         RaiseEvent ButtonClick(Me, New DotNetToolbarItemClickEventArgs(highlightedButton))
                     End If
                 Else
                     If chevronHover Then
-                        DisplayChevronForm(New Point(e.X, e.Y))
+                        DisplayChevronMenu(New Point(e.X, e.Y))
                     End If
                 End If
 
@@ -799,14 +789,14 @@ CalculateAgain:
     ''' left out. ContextMenu.Show returns once the menu closes, so clearing the image list
     ''' afterwards does not affect drawing.
     ''' </summary>
-    Private Sub DisplayChevronForm(ByVal location As Point)
+    Private Sub DisplayChevronMenu(ByVal location As Point)
 
         Dim button As DotNetToolbarItem
         Dim buttonItem As DotNetToolbarButtonItem
 
         Dim cm As New ContextMenu
         Dim mp As New DotNetMenuProvider
-        Dim mi As New MenuItem
+        Dim mi As MenuItem
         mp.ImageList = Me.ImageList
 
         For Each button In Buttons
@@ -1183,9 +1173,7 @@ CalculateAgain:
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 
         If m.Msg = WM_NOTIFY Then
-            Dim header As New NMHDR
-            header = m.GetLParam(GetType(NMHDR))
-            Marshal.PtrToStructure(m.LParam, header)
+            Dim header As NMHDR = DirectCast(m.GetLParam(GetType(NMHDR)), NMHDR)
 
             If header.code = TTN_NEEDTEXTA Then
                 ' The -530 code is answered with the Auto layout only when the system uses
