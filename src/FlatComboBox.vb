@@ -477,8 +477,7 @@ Public Class FlatComboBox
         Protected Overrides Sub WndProc(ByRef m As Message)
             Select Case m.Msg
                 Case Win32.WM_CHAR
-                    Dim e As New KeyPressEventArgs(Convert.ToChar(CType(m.WParam, IntPtr).ToInt32 _
-                    ))
+                    Dim e As New KeyPressEventArgs(Convert.ToChar(m.WParam.ToInt32))
                     owner.OnTextBoxKeyPress(e)
 
                     ' A handled character is swallowed and never reaches the edit box.

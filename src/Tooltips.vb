@@ -29,7 +29,7 @@ Friend Class Tooltips
         Public Sub New()
             ' The control reads cbSize to learn the structure size, so it must equal the
             ' marshalled size.
-            cbSize = CInt(Marshal.SizeOf(GetType(TOOLINFO_T)))
+            cbSize = Marshal.SizeOf(GetType(TOOLINFO_T))
         End Sub
     End Class
     Private Structure RECT_T
@@ -91,7 +91,6 @@ Friend Class Tooltips
 
     Private Function GetMinToolInfo() As TOOLINFO_T
         Dim Info As New TOOLINFO_T()
-        Info.cbSize = Marshal.SizeOf(GetType(TOOLINFO_T))
         Info.hWnd = Parent.Handle
         ' TTF_SUBCLASS lets the tooltip subclass the parent, so mouse messages reach it
         ' without being relayed. The extra flag below is set only for right-to-left parents.
@@ -154,8 +153,7 @@ Friend Class Tooltips
     ''' window.Handle.
     ''' </summary>
     Public Sub CreateHandle()
-        Dim Params As CreateParams = CreateWindowParams
-        window.CreateHandle(Params)
+        window.CreateHandle(CreateWindowParams)
         SetWindowPos(window.Handle, -1, 0, 0, 0, 0, &H13)
         SendMessage(window.Handle, TTM_ACTIVATE, 1, 0)
         Dim EditStyle As Integer = GetWindowLong(window.Handle, GWL_STYLE)
