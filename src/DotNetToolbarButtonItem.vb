@@ -214,7 +214,7 @@ Public Class DotNetToolbarButtonItem
 
     Protected Overridable Sub DrawImage(ByVal e As DotNetToolbarItemDrawEventArgs)
         Dim rectDraw As Rectangle
-        Dim pnt As Bitmap
+        Dim bmp As Bitmap
         Dim g As Graphics
 
         If Toolbar.ImageList Is Nothing Then
@@ -246,12 +246,12 @@ Public Class DotNetToolbarButtonItem
                     ' A temporary bitmap holds the greyed image so the disabled blend can be
                     ' applied over it. Both the bitmap and its Graphics are disposed on every
                     ' paint.
-                    pnt = New Bitmap(Toolbar.ImageList.ImageSize.Width, Toolbar.ImageList.ImageSize.Height)
-                    g = Graphics.FromImage(pnt)
+                    bmp = New Bitmap(Toolbar.ImageList.ImageSize.Width, Toolbar.ImageList.ImageSize.Height)
+                    g = Graphics.FromImage(bmp)
                     ControlPaint.DrawImageDisabled(g, Toolbar.ImageList.Images(ImageIndex), 0, 0, SystemColors.Control)
                     g.Dispose()
-                    e.Graphics.DrawImage(pnt, rectDraw, 0, 0, Toolbar.ImageList.ImageSize.Width, Toolbar.ImageList.ImageSize.Height, GraphicsUnit.Pixel, Toolbar.Colours.DisabledBlendAttributes)
-                    pnt.Dispose()
+                    e.Graphics.DrawImage(bmp, rectDraw, 0, 0, Toolbar.ImageList.ImageSize.Width, Toolbar.ImageList.ImageSize.Height, GraphicsUnit.Pixel, Toolbar.Colours.DisabledBlendAttributes)
+                    bmp.Dispose()
                 Else
                     If e.Selected = True Or drawDroppedDown = True Then
                         If e.Pushed = False And _Pushed = False Then

@@ -200,15 +200,14 @@ Friend Class DotNetToolbarDesigner
 
         point = Toolbar.PointToClient(point)
 
-        For Each e As DotNetToolbarItem In Toolbar.Buttons
-            If e.Visible Then
-                Dim rect As Rectangle = e.OuterBounds
+        For Each item As DotNetToolbarItem In Toolbar.Buttons
+            If item.Visible Then
+                Dim rect As Rectangle = item.OuterBounds
                 If rect.Contains(point) Then Return True
             End If
         Next
 
-        Dim Bounds As System.Drawing.Rectangle = Toolbar.addButtonLink
-        If Bounds.Contains(point) Then Return True
+        If Toolbar.addButtonLink.Contains(point) Then Return True
 
     End Function
 
