@@ -204,12 +204,14 @@ Public Class DotNetMenuProvider
                 End If
 
                 Dim s2 As SizeF
+                Dim itemFont As Font
 
                 If mi.DefaultItem Then
-                    s2 = g.MeasureString(mi.Text, menuBoldFont, 1000, menuStringFormat)
+                    itemFont = menuBoldFont
                 Else
-                    s2 = g.MeasureString(mi.Text, menuFont, 1000, menuStringFormat)
+                    itemFont = menuFont
                 End If
+                s2 = g.MeasureString(mi.Text, itemFont, 1000, menuStringFormat)
 
                 s.Width = GetMarginSize()
                 ' Example: margin 23 plus text 60 plus 8 gives 91 before any shortcut.
@@ -218,11 +220,7 @@ Public Class DotNetMenuProvider
                 If mi.Shortcut <> Shortcut.None Then
                     ' The three leading spaces leave a gap between the caption and the
                     ' right-aligned shortcut, which is drawn in the caption's font.
-                    If mi.DefaultItem Then
-                        s.Width += g.MeasureString("   " + GetFriendlyShortcut(mi.Shortcut), menuBoldFont).Width
-                    Else
-                        s.Width += g.MeasureString("   " + GetFriendlyShortcut(mi.Shortcut), menuFont).Width
-                    End If
+                    s.Width += g.MeasureString("   " + GetFriendlyShortcut(mi.Shortcut), itemFont).Width
                 End If
 
                 ' Items are at least 23 pixels high, or as high as the text if that is taller.
