@@ -20,7 +20,7 @@ Friend Class ButtonIconEditor
     End Function
     Public Overrides Sub PaintValue(ByVal e As PaintValueEventArgs)
         ' The editor is shared by all items, so the list is taken from the item being painted.
-        If Not e.Context Is Nothing Then GetEditStyle(e.Context)
+        If Not e.Context Is Nothing Then FindImageList(e.Context)
         If il Is Nothing Then Return
         If il.Images.Count = 0 Then Return
         If Not imageEditor Is Nothing And TypeOf e.Value Is Integer Then
@@ -31,14 +31,18 @@ Friend Class ButtonIconEditor
             End If
         End If
     End Sub
-    Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
-        ' The image list is captured here, and by PaintValue through here, so a paint with no
-        ' context uses the list last captured. With several items selected the instance is an
-        ' array, and the first item's list is used. The cast throws if the instance is not a
-        ' DotNetToolbarButtonItem.
+    ''' <summary>
+    ''' GetEditStyle and PaintValue capture the image list here, so a paint with no context uses
+    ''' the list last captured. With several items selected the instance is an array, and the first
+    ''' item's list is used. The cast throws if the instance is not a DotNetToolbarButtonItem.
+    ''' </summary>
+    Private Sub FindImageList(ByVal context As ITypeDescriptorContext)
         Dim instance As Object = context.Instance
         If TypeOf instance Is Object() Then instance = CType(instance, Object())(0)
         il = CType(instance, DotNetToolbarButtonItem).ImageList
+    End Sub
+    Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
+        FindImageList(context)
         Return imageEditor.GetEditStyle(context)
     End Function
 End Class
